@@ -1,0 +1,70 @@
+Imports System.Management
+Imports VChar = System.Char
+Imports Types_v090 = BDELib.Types_v090
+Imports BDELib.Classes
+
+Namespace Helpers
+Partial Public Class VolumeHelper
+
+  ''' <summary>
+  ''' Decrypts an encrypted volume that doesn't require a passphrase to decrypt.
+  ''' </summary>
+  ''' <param name="DriveLetter"></param>
+  ''' <param name="UpdateProgressCallBack">Sets the decryption status "Percentage" value.</param>
+  ''' <returns>Returns 0 if the decryption proccess were completed without errors. Returns an HRESULT with the error information if any error were thrown.</returns>
+  Public Async Shared Function StartVolumeDecryption(DriveLetter As VChar,
+                                                     UpdateProgressCallBack As Action(Of VolumeConversionStatus)) As Task(Of UInteger)
+    Try
+      ' Auto-unlock keys are cleared first; a nonzero result from clearing aborts before Decrypt
+      ' is invoked.
+      If IsVolumeAutoUnlockable(DriveLetter) Then
+        Dim res = ClearVolumeAutoUnlockKeys(DriveLetter)
+        If res <> 0 Then Throw New Exception
+      End If
+
+      Dim EncryptedVolume As ManagementObject =
+        GetEncryptedVolumeManagementInstance(DriveLetter)
+      If EncryptedVolume Is Nothing Then Throw New Exception
+
+      Dim ReturnVal As ManagementBaseObject =
+        EncryptedVolume.InvokeMethod(
+              "Decrypt",
+              EncryptedVolume.GetMethodParameters("Decrypt"), Nothing)
+
+      If ReturnVal Is Nothing Then Throw New Exception
+
+      If ReturnVal IsNot Nothing AndAlso
+        (ReturnVal("ReturnValue") <> 0) Then
+
+        ' A nonzero WMI ReturnValue is passed through unchanged, and the callback is never called.
+        Return CType(ReturnVal("ReturnValue"), UInteger)
+
+      ElseIf UpdateProgressCallBack IsNot Nothing Then
+        Dim state As VolumeConversionStatus
+
+        ' Polls every 50 ms; the callback also receives a Nothing state, which ends the loop.
+        Do
+          state =
+            GetVolumeConversionStatus(DriveLetter,
+                  Types_v090.CONVERSION_INFORMATION_CLASS.
+                                    ConversionStatus)
+
+          Call UpdateProgressCallBack(state)
+
+          If state Is Nothing OrElse
+            state.Status = VolumeConversionStatus.FullyDecrypted Then Exit Do
+
+          Await Task.Delay(50)
+        Loop
+      End If
+
+      Return 0
+
+    Catch ex As Exception
+      ' Every exception, including the bare ones thrown above, collapses to E_FAIL.
+      Return &H80004005UI
+    End Try
+  End Function
+
+End Class
+End Namespace
