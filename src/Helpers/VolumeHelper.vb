@@ -66,5 +66,28 @@ Partial Public Class VolumeHelper
     End Try
   End Function
 
+  ''' <summary>Gets the drive's Win32_EncryptableVolume instance, or Nothing.</summary>
+  Public Shared Function GetEncryptedVolumeManagementInstance(DriveLetter As VChar) As ManagementObject
+    Return New ManagementObjectSearcher("root\CIMV2\Security\MicrosoftVolumeEncryption",
+      $"SELECT * FROM Win32_EncryptableVolume WHERE DriveLetter = '{DriveLetter}:'").Get().OfType(Of ManagementObject).FirstOrDefault()
+  End Function
+
+  ''' <summary>Tells whether auto-unlock keys are stored for the volume; False where there is none.</summary>
+  Public Shared Function IsVolumeAutoUnlockable(DriveLetter As VChar) As Boolean
+    Return CBool(GetEncryptedVolumeManagementInstance(DriveLetter)?.InvokeMethod("IsAutoUnlockKeyStored", Nothing, Nothing)?("IsAutoUnlockKeyStored"))
+  End Function
+
+  ''' <summary>Clears the volume's stored auto-unlock keys; returns the WMI ReturnValue.</summary>
+  Public Shared Function ClearVolumeAutoUnlockKeys(DriveLetter As VChar) As UInteger
+    Return GetEncryptedVolumeManagementInstance(DriveLetter)?.InvokeMethod("ClearAllAutoUnlockKeys", Nothing, Nothing)?("ReturnValue")
+  End Function
+
+  ''' <summary>Gets the volume's conversion status; Nothing where there is no volume or WMI fails.</summary>
+  Public Shared Function GetVolumeConversionStatus(DriveLetter As VChar, InformationClass As Types_v090.CONVERSION_INFORMATION_CLASS) As VolumeConversionStatus
+    Dim Result = GetEncryptedVolumeManagementInstance(DriveLetter)?.InvokeMethod("Get" & InformationClass.ToString(), Nothing, Nothing)
+    If Result Is Nothing OrElse Result("ReturnValue") <> 0 Then Return Nothing
+    Return New VolumeConversionStatus With {.Status = Result("ConversionStatus"), .Percentage = Result("EncryptionPercentage")}
+  End Function
+
 End Class
 End Namespace
