@@ -4,6 +4,10 @@ Namespace Global.System.Management
 ''' <summary>A WMI object's properties, or a method's ReturnValue and out values, by name.</summary>
 Public Class ManagementBaseObject
   Inherits Dictionary(Of String, Object)
+  Implements IDisposable
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+  End Sub
 End Class
 
 ''' <summary>A volume: DriveLetter ("E:"), ConversionStatus, EncryptionPercentage and IsAutoUnlockKeyStored.</summary>

@@ -22,41 +22,43 @@ Partial Public Class VolumeHelper
         If res <> 0 Then Throw New Exception
       End If
 
-      Dim EncryptedVolume As ManagementObject =
+      Using EncryptedVolume As ManagementObject =
         GetEncryptedVolumeManagementInstance(DriveLetter)
-      If EncryptedVolume Is Nothing Then Throw New Exception
+        If EncryptedVolume Is Nothing Then Throw New Exception
 
-      Dim ReturnVal As ManagementBaseObject =
-        EncryptedVolume.InvokeMethod(
-              "Decrypt",
-              EncryptedVolume.GetMethodParameters("Decrypt"), Nothing)
+        Using ReturnVal As ManagementBaseObject =
+          EncryptedVolume.InvokeMethod(
+                "Decrypt",
+                EncryptedVolume.GetMethodParameters("Decrypt"), Nothing)
 
-      If ReturnVal Is Nothing Then Throw New Exception
+          If ReturnVal Is Nothing Then Throw New Exception
 
-      If ReturnVal IsNot Nothing AndAlso
-        (ReturnVal("ReturnValue") <> 0) Then
+          If ReturnVal IsNot Nothing AndAlso
+            (ReturnVal("ReturnValue") <> 0) Then
 
-        ' A nonzero WMI ReturnValue is passed through unchanged, and the callback is never called.
-        Return CType(ReturnVal("ReturnValue"), UInteger)
+            ' A nonzero WMI ReturnValue is passed through unchanged, and the callback is never called.
+            Return CType(ReturnVal("ReturnValue"), UInteger)
 
-      ElseIf UpdateProgressCallBack IsNot Nothing Then
-        Dim state As VolumeConversionStatus
+          ElseIf UpdateProgressCallBack IsNot Nothing Then
+            Dim state As VolumeConversionStatus
 
-        ' Polls every 50 ms; the callback also receives a Nothing state, which ends the loop.
-        Do
-          state =
-            GetVolumeConversionStatus(DriveLetter,
-                  Types_v090.CONVERSION_INFORMATION_CLASS.
-                                    ConversionStatus)
+            ' Polls every 50 ms; the callback also receives a Nothing state, which fails the call.
+            Do
+              state =
+                GetVolumeConversionStatus(DriveLetter,
+                      Types_v090.CONVERSION_INFORMATION_CLASS.
+                                        ConversionStatus)
 
-          Call UpdateProgressCallBack(state)
+              Call UpdateProgressCallBack(state)
 
-          If state Is Nothing OrElse
-            state.Status = VolumeConversionStatus.FullyDecrypted Then Exit Do
+              If state Is Nothing Then Throw New Exception
+              If state.Status = VolumeConversionStatus.FullyDecrypted Then Exit Do
 
-          Await Task.Delay(50)
-        Loop
-      End If
+              Await Task.Delay(50)
+            Loop
+          End If
+        End Using
+      End Using
 
       Return 0
 
