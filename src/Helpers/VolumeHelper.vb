@@ -1,5 +1,4 @@
 Imports System.Management
-Imports VChar = System.Char
 Imports Types_v090 = BDELib.Types_v090
 Imports BDELib.Classes
 
@@ -12,7 +11,7 @@ Partial Public Class VolumeHelper
   ''' <param name="DriveLetter"></param>
   ''' <param name="UpdateProgressCallBack">Sets the decryption status "Percentage" value.</param>
   ''' <returns>Returns 0 if the decryption proccess were completed without errors. Returns an HRESULT with the error information if any error were thrown.</returns>
-  Public Async Shared Function StartVolumeDecryption(DriveLetter As VChar,
+  Public Async Shared Function StartVolumeDecryption(DriveLetter As Char,
                                                      UpdateProgressCallBack As Action(Of VolumeConversionStatus)) As Task(Of UInteger)
     Try
       ' Auto-unlock keys are cleared first; a nonzero result from clearing aborts before Decrypt
@@ -69,23 +68,23 @@ Partial Public Class VolumeHelper
   End Function
 
   ''' <summary>Gets the drive's Win32_EncryptableVolume instance, or Nothing.</summary>
-  Public Shared Function GetEncryptedVolumeManagementInstance(DriveLetter As VChar) As ManagementObject
+  Public Shared Function GetEncryptedVolumeManagementInstance(DriveLetter As Char) As ManagementObject
     Return New ManagementObjectSearcher("root\CIMV2\Security\MicrosoftVolumeEncryption",
       $"SELECT * FROM Win32_EncryptableVolume WHERE DriveLetter = '{DriveLetter}:'").Get().OfType(Of ManagementObject).FirstOrDefault()
   End Function
 
   ''' <summary>Tells whether auto-unlock keys are stored for the volume; False where there is none.</summary>
-  Public Shared Function IsVolumeAutoUnlockable(DriveLetter As VChar) As Boolean
+  Public Shared Function IsVolumeAutoUnlockable(DriveLetter As Char) As Boolean
     Return CBool(GetEncryptedVolumeManagementInstance(DriveLetter)?.InvokeMethod("IsAutoUnlockKeyStored", Nothing, Nothing)?("IsAutoUnlockKeyStored"))
   End Function
 
   ''' <summary>Clears the volume's stored auto-unlock keys; returns the WMI ReturnValue.</summary>
-  Public Shared Function ClearVolumeAutoUnlockKeys(DriveLetter As VChar) As UInteger
+  Public Shared Function ClearVolumeAutoUnlockKeys(DriveLetter As Char) As UInteger
     Return GetEncryptedVolumeManagementInstance(DriveLetter)?.InvokeMethod("ClearAllAutoUnlockKeys", Nothing, Nothing)?("ReturnValue")
   End Function
 
   ''' <summary>Gets the volume's conversion status; Nothing where there is no volume or WMI fails.</summary>
-  Public Shared Function GetVolumeConversionStatus(DriveLetter As VChar, InformationClass As Types_v090.CONVERSION_INFORMATION_CLASS) As VolumeConversionStatus
+  Public Shared Function GetVolumeConversionStatus(DriveLetter As Char, InformationClass As Types_v090.CONVERSION_INFORMATION_CLASS) As VolumeConversionStatus
     Dim Result = GetEncryptedVolumeManagementInstance(DriveLetter)?.InvokeMethod("Get" & InformationClass.ToString(), Nothing, Nothing)
     If Result Is Nothing OrElse Result("ReturnValue") <> 0 Then Return Nothing
     Return New VolumeConversionStatus With {.Status = Result("ConversionStatus"), .Percentage = Result("EncryptionPercentage")}
